@@ -1,3 +1,4 @@
+Imports System.Collections.Specialized
 Imports System.IO
 Imports System.Net
 Imports System.Text
@@ -21,14 +22,13 @@ Public Class Browser
 
     ' changes: name, value, name, value, ...; a clicked button comes as its own field.
     Public Function PostBack(eventTarget As String, ParamArray changes() As String) As Browser
-        Dim fields As List(Of KeyValuePair(Of String, String)) = FormFields()
+        Dim fields As NameValueCollection = FormFields()
         changes = {"__EVENTTARGET", eventTarget}.Concat(changes).ToArray()
         For i As Integer = 0 To changes.Length - 1 Step 2
-            Dim name As String = changes(i)
-            fields.RemoveAll(Function(field) field.Key = name)
-            fields.Add(New KeyValuePair(Of String, String)(name, changes(i + 1)))
+            fields.Remove(changes(i))
+            fields.Add(changes(i), changes(i + 1))
         Next
-        Return Send(String.Join("&", fields.Select(Function(field) Uri.EscapeDataString(field.Key) & "=" & Uri.EscapeDataString(field.Value))))
+        Return Send(String.Join("&", From name In fields.AllKeys From value In fields.GetValues(name) Select Uri.EscapeDataString(name) & "=" & Uri.EscapeDataString(value)))
     End Function
 
     Private Function Send(body As String) As Browser
@@ -50,16 +50,16 @@ Public Class Browser
         Return Me
     End Function
 
-    Private Function FormFields() As List(Of KeyValuePair(Of String, String))
-        Dim fields As New List(Of KeyValuePair(Of String, String))
+    Private Function FormFields() As NameValueCollection
+        Dim fields As New NameValueCollection()
         For Each input As Match In Regex.Matches(Html, "<input [^>]*>")
             Dim type As String = Attribute(input.Value, "type")
             If type = "image" OrElse type = "submit" OrElse (type = "radio" AndAlso Not input.Value.Contains("checked")) Then Continue For
-            fields.Add(New KeyValuePair(Of String, String)(Attribute(input.Value, "name"), Attribute(input.Value, "value")))
+            fields.Add(Attribute(input.Value, "name"), Attribute(input.Value, "value"))
         Next
         For Each list As Match In Regex.Matches(Html, "<select name=""([^""]+)""[^>]*>(.*?)</select>", RegexOptions.Singleline)
             For Each selected As Match In Regex.Matches(list.Groups(2).Value, "<option value=""(\d+)""[^>]*selected")
-                fields.Add(New KeyValuePair(Of String, String)(list.Groups(1).Value, selected.Groups(1).Value))
+                fields.Add(list.Groups(1).Value, selected.Groups(1).Value)
             Next
         Next
         Return fields

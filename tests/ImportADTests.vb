@@ -4,12 +4,16 @@ Imports Xunit
 ' security administrator, then the rules and error paths that they rest on.
 Public Class ImportADTests
 
+    Private Shared Function Search(page As Browser, text As String) As Browser
+        Return page.PostBack("", "SearchTextBox", text, "SearchButton.x", "1", "SearchButton.y", "1")
+    End Function
+
     Private Shared Function SearchUsers(text As String) As Browser
-        Return New Browser().Open().PostBack("", "SearchTextBox", text, "SearchButton.x", "1", "SearchButton.y", "1")
+        Return Search(New Browser().Open(), text)
     End Function
 
     Private Shared Function SearchGroups(text As String) As Browser
-        Return New Browser().Open().PostBack("SearchForRadioButton", "SearchForRadioButton", "Security Group").PostBack("", "SearchTextBox", text, "SearchButton.x", "1", "SearchButton.y", "1")
+        Return Search(New Browser().Open().PostBack("SearchForRadioButton", "SearchForRadioButton", "Security Group"), text)
     End Function
 
     Private Shared Function AddFirstResult(page As Browser) As Browser
@@ -93,7 +97,7 @@ Public Class ImportADTests
         Dim form As String = page.Html
         Assert.EndsWith("/default.aspx", page.PostBack("CancelButton").Location)
         page.Html = form
-        Assert.Contains("/error/aderror.aspx", page.PostBack("", "SearchTextBox", "smith", "SearchButton.x", "1", "SearchButton.y", "1").Location)
+        Assert.Contains("/error/aderror.aspx", Search(page, "smith").Location)
     End Sub
 
     <Fact>
@@ -122,7 +126,7 @@ Public Class ImportADTests
     <Fact>
     Public Sub UnreachableDomain_EndsOnTheDirectoryErrorPage()
         Dim page As Browser = New Browser().Open().PostBack("ADDomainComboBox", "ADDomainComboBox", "1")
-        Assert.Contains("/error/aderror.aspx", page.PostBack("", "SearchTextBox", "smith", "SearchButton.x", "1", "SearchButton.y", "1").Location)
+        Assert.Contains("/error/aderror.aspx", Search(page, "smith").Location)
     End Sub
 
     <Fact>

@@ -12,7 +12,6 @@ Namespace System.DirectoryServices
 
     Public Enum SearchScope
         Base = 0
-        OneLevel = 1
         Subtree = 2
     End Enum
 
