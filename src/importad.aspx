@@ -27,7 +27,7 @@ LDAP Query Path: <asp:TextBox ID="ADDomainLDAP" runat="server" Width="300px" /><
 <asp:ListItem>Security Group</asp:ListItem>
 </asp:RadioButtonList>
 <asp:TextBox ID="SearchTextBox" runat="server" />
-<asp:ImageButton ID="SearchButton" runat="server" ImageUrl="~/images/blank.png" AlternateText="Search" />
+<asp:ImageButton ID="SearchButton" runat="server" AlternateText="Search" />
 <asp:Image ID="VertSpacingImage1" runat="server" ImageUrl="~/images/blank.png" />
 <asp:ImageButton ID="ViewDetailsButton" runat="server" Enabled="false" ImageUrl="~/images/grey-view-members-16.png" AlternateText="View members" /></div>
 <div class="section">
