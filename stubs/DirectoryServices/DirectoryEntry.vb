@@ -133,9 +133,9 @@ Namespace System.DirectoryServices
     Public Class DirectorySearcher
         Private ReadOnly searchRoot As DirectoryEntry
         Public Property PageSize As Integer
-        Public Property SearchScope As SearchScope = SearchScope.Subtree
+        Public Property SearchScope As SearchScope
         Public Property ServerTimeLimit As TimeSpan
-        Public Property Filter As String = "(objectClass=*)"
+        Public Property Filter As String
 
         Public Sub New(searchRoot As DirectoryEntry)
             Me.searchRoot = searchRoot
