@@ -196,7 +196,8 @@ Partial Public Class admin_users_importad
                 ADPath = Strings.LCase(SearchTextBox.Text)
                 DESearchForGroup.Filter = "(&(objectClass=group)(cn=*" & EscapeLdapFilterValue(ADPath) & "*))"
 
-                For Each result In DESearchForGroup.FindAll()
+                Dim GroupSearchResults As SearchResultCollection = DESearchForGroup.FindAll()
+                For Each result In GroupSearchResults
                     BlankLDAPSearch = True
 
                     Dim groupSid As System.Security.Principal.SecurityIdentifier = New System.Security.Principal.SecurityIdentifier(DirectCast(result.Properties("objectSID")(0), Byte()), 0)
@@ -211,6 +212,9 @@ Partial Public Class admin_users_importad
                     SearchResultsListBox.Items.Add(UserListBoxItem)
 
                 Next
+                GroupSearchResults.Dispose()
+                DESearchForGroup.Dispose()
+                DEntry.Dispose()
 
                 If BlankLDAPSearch = False Then
                     StatusLabel.Text = "Status: Security Group not found"
@@ -276,7 +280,8 @@ Partial Public Class admin_users_importad
                 strPath = EscapeLdapFilterValue(Strings.LCase(SearchTextBox.Text))
                 DESearchForUsers.Filter = "(&(&(objectClass=user))(|(SAMAccountName=*" & strPath & "*)(sn=*" & strPath & "*)(givenname=*" & strPath & "*)))"
 
-                For Each result In DESearchForUsers.FindAll()
+                Dim UserSearchResults As SearchResultCollection = DESearchForUsers.FindAll()
+                For Each result In UserSearchResults
 
                     Dim UserDepartmentAttribute As String = ""
                     Dim UserOfficeAttribute As String = ""
@@ -319,6 +324,9 @@ Partial Public Class admin_users_importad
                     End If
 
                 Next
+                UserSearchResults.Dispose()
+                DESearchForUsers.Dispose()
+                DEntry.Dispose()
 
                 If BlankLDAPSearch = False Then
                     StatusLabel.Text = "Status: User not found"
@@ -548,16 +556,18 @@ Partial Public Class admin_users_importad
 
                         SecurityGroupProcessed.Rows.Add(ObjectSID)
                         If Common.QueryValueExistsInDataTable(SecurityGroupProcessed, "ObjectSID", member.Sid.Value) = False Then
-                            FQDN = Passwordstate.ActiveDirectory.GetDomainFQDN(member.DistinguishedName)
-                            QuerySecurityGroupMembership(member.Name, FQDN, member.Sid.Value)
+                            Dim MemberFQDN As String = Passwordstate.ActiveDirectory.GetDomainFQDN(member.DistinguishedName)
+                            QuerySecurityGroupMembership(member.Name, MemberFQDN, member.Sid.Value)
                         End If
 
                     End If
 
                 Next
+                group.Dispose()
             End If
 
             dtAllDomains.Dispose()
+            ctx.Dispose()
 
         Catch ex As Exception
             System.Web.HttpContext.Current.Response.Redirect("/error/aderror.aspx?FQDN=" & System.Web.HttpContext.Current.Server.UrlEncode(ADDomainComboBox.SelectedItem.Text) & "&netbiosname=" & System.Web.HttpContext.Current.Server.UrlEncode(ADDomainComboBox.SelectedValue) & "&LDAPQueryString=" & System.Web.HttpContext.Current.Server.UrlEncode(ADDomainLDAP.Text))

@@ -19,6 +19,7 @@ Namespace System.DirectoryServices.AccountManagement
     End Enum
 
     Public Class PrincipalContext
+        Implements IDisposable
         Private ReadOnly root As DirectoryEntry
 
         Public Sub New(contextType As ContextType, name As String, userName As String, password As String)
@@ -38,9 +39,14 @@ Namespace System.DirectoryServices.AccountManagement
             found.Load(Me, result.GetDirectoryEntry())
             Return found
         End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            root.Dispose()
+        End Sub
     End Class
 
     Public Class Principal
+        Implements IDisposable
         Public Context As PrincipalContext
         Public Name, DistinguishedName, StructuralObjectClass As String
         Public Sid As SecurityIdentifier
@@ -53,6 +59,10 @@ Namespace System.DirectoryServices.AccountManagement
             DistinguishedName = entry.DistinguishedName
             StructuralObjectClass = entry.Properties("structuralObjectClass").Value
             Sid = New SecurityIdentifier(DirectCast(entry.Properties("objectSid")(0), Byte()), 0)
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Entry.Dispose()
         End Sub
     End Class
 

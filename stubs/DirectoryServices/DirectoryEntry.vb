@@ -17,6 +17,7 @@ Namespace System.DirectoryServices
 
     ' A path is LDAP://host[:port][/DN]; port 636 and SecureSocketsLayer mean LDAPS.
     Public Class DirectoryEntry
+        Inherits ComponentModel.Component
         Public Property Path As String
         Friend ReadOnly UserName, Password As String
         Friend ReadOnly Authentication As AuthenticationTypes
@@ -66,7 +67,7 @@ Namespace System.DirectoryServices
         ' stays open and serves the next search with the same server and account.
         Private Shared ReadOnly connections As New Dictionary(Of String, LdapConnection)
 
-        Friend Function Search(scope As SearchScope, filter As String) As List(Of SearchResult)
+        Friend Function Search(scope As SearchScope, filter As String) As SearchResultCollection
             Dim ssl As Boolean = Authentication.HasFlag(AuthenticationTypes.SecureSocketsLayer)
             Dim connection As LdapConnection = Nothing
             SyncLock connections
@@ -80,7 +81,7 @@ Namespace System.DirectoryServices
                 End If
             End SyncLock
             Dim found As LdapSearchResults = connection.Search(DistinguishedName, scope, filter, {"*", "+"}, False)
-            Dim results As New List(Of SearchResult)
+            Dim results As New SearchResultCollection()
             While found.hasMore()
                 results.Add(New SearchResult(New DirectoryEntry(Me, found.next())))
             End While
@@ -131,6 +132,7 @@ Namespace System.DirectoryServices
     End Class
 
     Public Class DirectorySearcher
+        Inherits ComponentModel.Component
         Private ReadOnly searchRoot As DirectoryEntry
         Public Property PageSize As Integer
         Public Property SearchScope As SearchScope
@@ -141,9 +143,18 @@ Namespace System.DirectoryServices
             Me.searchRoot = searchRoot
         End Sub
 
-        Public Function FindAll() As List(Of SearchResult)
+        Public Function FindAll() As SearchResultCollection
             Return searchRoot.Search(SearchScope, Filter)
         End Function
+    End Class
+
+    ' Holds no handle of its own: the connection stays open (see DirectoryEntry).
+    Public Class SearchResultCollection
+        Inherits List(Of SearchResult)
+        Implements IDisposable
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
     Public Class SearchResult
