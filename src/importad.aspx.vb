@@ -97,7 +97,7 @@ Partial Public Class admin_users_importad
         dtADDomains = Passwordstate.ActiveDirectory.QueryADDomains("", "", "True")
 
         If dtADDomains.Rows.Count = 0 Then
-            System.Web.HttpContext.Current.Session("FunctionCall") = "Page = " & Page.Request.Url.AbsolutePath & ", Method = " & System.Reflection.MethodInfo.GetCurrentMethod().Name.ToString()
+            System.Web.HttpContext.Current.Session("FunctionCall") = "Page = " & Page.Request.Url.AbsolutePath & ", Method = " & System.Reflection.MethodInfo.GetCurrentMethod().Name
             Response.Redirect("/error/recordnotfound.aspx", False)
         Else
 
@@ -174,7 +174,7 @@ Partial Public Class admin_users_importad
                 LDAP = "True"
                 AuthenticationType = 1
                 TargetDomain = ADDomainComboBox.SelectedItem.Text
-                LDAP = CType(ADDomainComboBox.SelectedItem.Attributes("LDAP"), String).ToString()
+                LDAP = ADDomainComboBox.SelectedItem.Attributes("LDAP")
 
                 DEntry = New DirectoryEntry()
                 If LDAP = "False" Then
@@ -224,7 +224,7 @@ Partial Public Class admin_users_importad
 
             Catch ex As Exception
 
-                If ADDomainLDAP.Text <> "" And ex.Message.ToString().Contains("specified domain either does not exist") Then
+                If ADDomainLDAP.Text <> "" And ex.Message.Contains("specified domain either does not exist") Then
                     RadAjaxManager1.Alert("There is an issue communicating with your domain. If you are trying to query a non-trusted domain, please remove the LDAP Filter.")
                 Else
                     System.Web.HttpContext.Current.Response.Redirect("/error/aderror.aspx?FQDN=" & System.Web.HttpContext.Current.Server.UrlEncode(ADDomainComboBox.SelectedItem.Text) & "&netbiosname=" & System.Web.HttpContext.Current.Server.UrlEncode(ADDomainComboBox.SelectedValue) & "&LDAPQueryString=" & System.Web.HttpContext.Current.Server.UrlEncode(ADDomainLDAP.Text))
@@ -259,7 +259,7 @@ Partial Public Class admin_users_importad
                 AuthenticationType = 1
                 BlankLDAPSearch = False
                 TargetDomain = ADDomainComboBox.SelectedItem.Text
-                LDAP = CType(ADDomainComboBox.SelectedItem.Attributes("LDAP"), String).ToString()
+                LDAP = ADDomainComboBox.SelectedItem.Attributes("LDAP")
                 DEntry = New DirectoryEntry()
 
                 If LDAP = "False" Then
@@ -382,13 +382,13 @@ Partial Public Class admin_users_importad
 
                 Dim strUserID, strFirstName, strSurname, strEmailAddress, strEnabled, strDepartment, strOffice As String
 
-                strUserID = CType(AddNewUserListBox.Items(i).Attributes.Item("UserID"), String)
-                strFirstName = CType(AddNewUserListBox.Items(i).Attributes.Item("FirstName"), String)
-                strSurname = CType(AddNewUserListBox.Items(i).Attributes.Item("Surname"), String)
-                strEmailAddress = CType(AddNewUserListBox.Items(i).Attributes.Item("EmailAddress"), String)
-                strEnabled = CType(AddNewUserListBox.Items(i).Attributes.Item("Enabled"), String)
-                strDepartment = CType(AddNewUserListBox.Items(i).Attributes.Item("Department"), String)
-                strOffice = CType(AddNewUserListBox.Items(i).Attributes.Item("Office"), String)
+                strUserID = AddNewUserListBox.Items(i).Attributes.Item("UserID")
+                strFirstName = AddNewUserListBox.Items(i).Attributes.Item("FirstName")
+                strSurname = AddNewUserListBox.Items(i).Attributes.Item("Surname")
+                strEmailAddress = AddNewUserListBox.Items(i).Attributes.Item("EmailAddress")
+                strEnabled = AddNewUserListBox.Items(i).Attributes.Item("Enabled")
+                strDepartment = AddNewUserListBox.Items(i).Attributes.Item("Department")
+                strOffice = AddNewUserListBox.Items(i).Attributes.Item("Office")
 
                 If strFirstName = Nothing Then
                     strFirstName = ""
@@ -404,7 +404,7 @@ Partial Public Class admin_users_importad
 
                 If strUserID.Contains("$") And strFirstName = "" And strSurname = "" Then
 
-                    If strUserID.ToString.Contains("\") Then
+                    If strUserID.Contains("\") Then
                         Dim UserIDSplit As String() = strUserID.ToLower().Trim().Split("\")
                         strFirstName = UserIDSplit(1)
                     Else
@@ -439,7 +439,7 @@ Partial Public Class admin_users_importad
         For X As Integer = SearchResultsListBox.Items.Count - 1 To 0 Step -1
             If SearchResultsListBox.Items(X).Selected = True Then
 
-                If CType(SearchResultsListBox.Items(X).Attributes("MemberType"), String) = "Active Directory Security Group" Then
+                If SearchResultsListBox.Items(X).Attributes("MemberType") = "Active Directory Security Group" Then
 
                     QuerySecurityGroupMembership(SearchResultsListBox.Items(X).Text, ADDomainComboBox.SelectedItem.Text, SearchResultsListBox.Items(X).Value)
 
@@ -502,7 +502,7 @@ Partial Public Class admin_users_importad
             Dim AuthenticationType As Integer
             LDAP = "True"
             AuthenticationType = 1
-            LDAP = CType(ADDomainComboBox.SelectedItem.Attributes("LDAP"), String).ToString()
+            LDAP = ADDomainComboBox.SelectedItem.Attributes("LDAP")
 
             Dim dtAllDomains As DataTable = New DataTable
             dtAllDomains = Passwordstate.ActiveDirectory.QueryAllDomainsSortedByFQDNLength()
@@ -511,7 +511,7 @@ Partial Public Class admin_users_importad
             Dim UserNetBIOSDomain As String
             Dim group As GroupPrincipal
 
-            If LDAP.ToString = "True" Then
+            If LDAP = "True" Then
                 ctx = New PrincipalContext(ContextType.Domain, FQDN, Session("PrivilegedAccountUserName").ToString(), Session("PrivilegedAccountPassword").ToString())
             Else
                 ctx = New PrincipalContext(ContextType.Domain, FQDN + ":636", Nothing, ContextOptions.SecureSocketLayer Or ContextOptions.Negotiate, Session("PrivilegedAccountUserName").ToString(), Session("PrivilegedAccountPassword").ToString())
@@ -532,7 +532,7 @@ Partial Public Class admin_users_importad
                             Dim Surname As String = foundUser.Surname
                             Dim EmailAddress As String = foundUser.EmailAddress
                             UserNetBIOSDomain = ""
-                            UserNetBIOSDomain = Passwordstate.ActiveDirectory.GetUsersDomainNetBIOSFromDistinguishedName(dtAllDomains, foundUser.SamAccountName, member.DistinguishedName.ToString(), Session("PrivilegedAccountUserName").ToString(), Session("PrivilegedAccountPassword").ToString())
+                            UserNetBIOSDomain = Passwordstate.ActiveDirectory.GetUsersDomainNetBIOSFromDistinguishedName(dtAllDomains, foundUser.SamAccountName, member.DistinguishedName, Session("PrivilegedAccountUserName").ToString(), Session("PrivilegedAccountPassword").ToString())
 
                             If UserNetBIOSDomain = "" Then
                                 UserNetBIOSDomain = LCase(GetUsersNetBIOSDomain(FQDN) & "\" & foundUser.SamAccountName)
@@ -634,8 +634,8 @@ Partial Public Class admin_users_importad
     End Function
 
     Protected Sub ADDomainComboBox_SelectedIndexChanged(ByVal sender As Object, ByVal e As Telerik.Web.UI.RadComboBoxSelectedIndexChangedEventArgs) Handles ADDomainComboBox.SelectedIndexChanged
-        QueryPrivilegedAccountCredentials(CType(ADDomainComboBox.SelectedItem.Attributes("PAReadID"), String))
-        ADDomainLDAP.Text = CType(ADDomainComboBox.SelectedItem.Attributes("ADDomainLDAP"), String)
+        QueryPrivilegedAccountCredentials(ADDomainComboBox.SelectedItem.Attributes("PAReadID"))
+        ADDomainLDAP.Text = ADDomainComboBox.SelectedItem.Attributes("ADDomainLDAP")
     End Sub
 
 
