@@ -73,8 +73,7 @@ Partial Public Class admin_users_importad
 
     Public Sub QueryPrivilegedAccountCredentials(ByVal PrivilegedAccountID As String)
 
-        Dim dt As DataTable = New DataTable()
-        dt = PrivilegedAccount.QueryPrivilegedAccount(PrivilegedAccountID, "", True)
+        Dim dt As DataTable = PrivilegedAccount.QueryPrivilegedAccount(PrivilegedAccountID, "", True)
 
         For Each dr As DataRow In dt.Rows
 
@@ -91,10 +90,8 @@ Partial Public Class admin_users_importad
     Public Sub QueryADDomains()
 
         Dim DomainIndex As Integer = 0
-        Dim OriginalSortExpression As String = ""
-        Dim dtADDomains As DataTable = New DataTable
         Dim DefaultDomainFoundText As String = ""
-        dtADDomains = Passwordstate.ActiveDirectory.QueryADDomains("", "", "True")
+        Dim dtADDomains As DataTable = Passwordstate.ActiveDirectory.QueryADDomains("", "", "True")
 
         If dtADDomains.Rows.Count = 0 Then
             System.Web.HttpContext.Current.Session("FunctionCall") = "Page = " & Page.Request.Url.AbsolutePath & ", Method = " & System.Reflection.MethodInfo.GetCurrentMethod().Name
@@ -176,7 +173,6 @@ Partial Public Class admin_users_importad
                 TargetDomain = ADDomainComboBox.SelectedItem.Text
                 LDAP = ADDomainComboBox.SelectedItem.Attributes("LDAP")
 
-                DEntry = New DirectoryEntry()
                 If LDAP = "False" Then
                     AuthenticationType = 2
                     TargetDomain += ":636"
@@ -190,8 +186,6 @@ Partial Public Class admin_users_importad
 
                 DESearchForGroup.PageSize = 1000
                 DESearchForGroup.SearchScope = DirectoryServices.SearchScope.Subtree
-                Dim timeLimit As TimeSpan = DESearchForGroup.ServerTimeLimit
-                DESearchForGroup.ServerTimeLimit = timeLimit
 
                 ADPath = Strings.LCase(SearchTextBox.Text)
                 DESearchForGroup.Filter = "(&(objectClass=group)(cn=*" & EscapeLdapFilterValue(ADPath) & "*))"
@@ -260,7 +254,6 @@ Partial Public Class admin_users_importad
                 BlankLDAPSearch = False
                 TargetDomain = ADDomainComboBox.SelectedItem.Text
                 LDAP = ADDomainComboBox.SelectedItem.Attributes("LDAP")
-                DEntry = New DirectoryEntry()
 
                 If LDAP = "False" Then
                     AuthenticationType = 2
@@ -274,8 +267,6 @@ Partial Public Class admin_users_importad
                 DESearchForUsers = New DirectorySearcher(DEntry)
                 DESearchForUsers.PageSize = 1000
                 DESearchForUsers.SearchScope = DirectoryServices.SearchScope.Subtree
-                Dim timeLimit As TimeSpan = DESearchForUsers.ServerTimeLimit
-                DESearchForUsers.ServerTimeLimit = timeLimit
 
                 strPath = EscapeLdapFilterValue(Strings.LCase(SearchTextBox.Text))
                 DESearchForUsers.Filter = "(&(&(objectClass=user))(|(SAMAccountName=*" & strPath & "*)(sn=*" & strPath & "*)(givenname=*" & strPath & "*)))"
@@ -499,15 +490,12 @@ Partial Public Class admin_users_importad
 
         Try
             Dim LDAP As String
-            Dim AuthenticationType As Integer
             LDAP = "True"
-            AuthenticationType = 1
             LDAP = ADDomainComboBox.SelectedItem.Attributes("LDAP")
 
-            Dim dtAllDomains As DataTable = New DataTable
-            dtAllDomains = Passwordstate.ActiveDirectory.QueryAllDomainsSortedByFQDNLength()
+            Dim dtAllDomains As DataTable = Passwordstate.ActiveDirectory.QueryAllDomainsSortedByFQDNLength()
 
-            Dim ctx As Object = New Object
+            Dim ctx As PrincipalContext
             Dim UserNetBIOSDomain As String
             Dim group As GroupPrincipal
 

@@ -136,7 +136,6 @@ Namespace System.DirectoryServices
         Private ReadOnly searchRoot As DirectoryEntry
         Public Property PageSize As Integer
         Public Property SearchScope As SearchScope
-        Public Property ServerTimeLimit As TimeSpan
         Public Property Filter As String
 
         Public Sub New(searchRoot As DirectoryEntry)
