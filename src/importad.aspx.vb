@@ -162,23 +162,23 @@ Partial Public Class admin_users_importad
             Dim TargetDomain As String
             Dim LDAP As String
             Dim result As SearchResult
-            Dim AuthenticationType As Integer
+            Dim AuthenticationType As AuthenticationTypes
             Dim BlankLDAPSearch As Boolean
 
             Try
                 BlankLDAPSearch = False
                 TargetDomain = ""
                 LDAP = "True"
-                AuthenticationType = 1
+                AuthenticationType = AuthenticationTypes.Secure
                 TargetDomain = ADDomainComboBox.SelectedItem.Text
                 LDAP = ADDomainComboBox.SelectedItem.Attributes("LDAP")
 
                 If LDAP = "False" Then
-                    AuthenticationType = 2
+                    AuthenticationType = AuthenticationTypes.SecureSocketsLayer
                     TargetDomain += ":636"
                 End If
 
-                DEntry = New DirectoryEntry("LDAP://" & TargetDomain, Session("PrivilegedAccountUserName").ToString(), Session("PrivilegedAccountPassword").ToString(), CType(AuthenticationType, AuthenticationTypes))
+                DEntry = New DirectoryEntry("LDAP://" & TargetDomain, Session("PrivilegedAccountUserName").ToString(), Session("PrivilegedAccountPassword").ToString(), AuthenticationType)
                 If ADDomainLDAP.Text <> "" Then
                     DEntry.Path = "LDAP://" & ADDomainLDAP.Text
                 End If
@@ -239,7 +239,7 @@ Partial Public Class admin_users_importad
             Dim BlankLDAPSearch As Boolean
             Dim TargetDomain As String
             Dim LDAP As String
-            Dim AuthenticationType As Integer
+            Dim AuthenticationType As AuthenticationTypes
             Dim UserCN, UserSamAccountName As String
 
             Try
@@ -250,17 +250,17 @@ Partial Public Class admin_users_importad
 
                 TargetDomain = ""
                 LDAP = "True"
-                AuthenticationType = 1
+                AuthenticationType = AuthenticationTypes.Secure
                 BlankLDAPSearch = False
                 TargetDomain = ADDomainComboBox.SelectedItem.Text
                 LDAP = ADDomainComboBox.SelectedItem.Attributes("LDAP")
 
                 If LDAP = "False" Then
-                    AuthenticationType = 2
+                    AuthenticationType = AuthenticationTypes.SecureSocketsLayer
                     TargetDomain += ":636"
                 End If
 
-                DEntry = New DirectoryEntry("LDAP://" & TargetDomain, Session("PrivilegedAccountUserName").ToString(), Session("PrivilegedAccountPassword").ToString(), CType(AuthenticationType, AuthenticationTypes))
+                DEntry = New DirectoryEntry("LDAP://" & TargetDomain, Session("PrivilegedAccountUserName").ToString(), Session("PrivilegedAccountPassword").ToString(), AuthenticationType)
                 If ADDomainLDAP.Text <> "" Then
                     DEntry.Path = "LDAP://" & ADDomainLDAP.Text
                 End If
