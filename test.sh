@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Builds everything, starts the site as start.sh does, and runs the tests of the page's jobs.
+# Builds everything, starts the site as start.sh does, and runs the page's tests.
 set -e
 cd "$(dirname "$0")"
 ./start.sh

@@ -1,7 +1,7 @@
 Imports Xunit
 
-' The jobs of the import page on the started site (./test.sh starts it), signed in as the seed's
-' security administrator, then the rules and error paths that they rest on.
+' What the import page does on the started site (./test.sh starts it), signed in as the seed's
+' security administrator, then the rules and error paths that it rests on.
 Public Class ImportADTests
 
     Private Shared Function Search(page As Browser, text As String) As Browser
