@@ -23,9 +23,6 @@ Namespace System.DirectoryServices
         Friend ReadOnly Authentication As AuthenticationTypes
         Friend ReadOnly Entry As LdapEntry
 
-        Public Sub New()
-        End Sub
-
         Public Sub New(path As String, username As String, password As String, authenticationType As AuthenticationTypes)
             Me.Path = path
             Me.UserName = username
