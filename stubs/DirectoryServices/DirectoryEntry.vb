@@ -86,7 +86,7 @@ Namespace System.DirectoryServices
         End Function
     End Class
 
-    ' Attribute names are case-insensitive; objectSid and objectGUID come back as Byte(), the rest as String.
+    ' Attribute names are case-insensitive; objectSid comes back as Byte(), the rest as String.
     Public Class PropertyCollection
         Private ReadOnly entry As LdapEntry
 
@@ -104,7 +104,7 @@ Namespace System.DirectoryServices
                 Dim attribute As LdapAttribute = entry.getAttribute(propertyName)
                 If attribute Is Nothing Then
                     Return values
-                ElseIf {"objectsid", "objectguid"}.Contains(propertyName.ToLowerInvariant()) Then
+                ElseIf propertyName.Equals("objectSid", StringComparison.OrdinalIgnoreCase) Then
                     For Each value As SByte() In attribute.ByteValueArray
                         Dim bytes(value.Length - 1) As Byte
                         Buffer.BlockCopy(value, 0, bytes, 0, value.Length)
